@@ -1,0 +1,21 @@
+Namespace Aspose.Obfuscator
+Public Class Watermark
+    Inherits System.Attribute
+    Dim P_token As String
+    ''' <summary>
+    ''' Stores the token as passed; null or empty is kept without checking.
+    ''' </summary>
+    Public Sub New(ByVal tokenValue As String)
+        P_token = tokenValue
+    End Sub
+    Public Overridable Property Token() As String
+        Get
+            Dim r As String = P_token
+            Return r
+        End Get
+        Set
+            value = P_token
+        End Set
+    End Property
+End Class
+End Namespace
