@@ -8,6 +8,7 @@ Imports System.Web.UI.WebControls
 <ToolboxData("<{0}:SearchControl runat=server></{0}:SearchControl>"), DefaultEvent("TextChanged"), ValidationProperty("Text")> _
 Public Class SearchControl
     Inherits WebControl
+    Implements INamingContainer
 
 #Region " Public events "
 
@@ -371,7 +372,7 @@ Public Class SearchControl
                 tempString = _searchFields.Trim(",")
                 Me.Text = Me.Text.Trim(" ")
 
-                searchFields = _searchFields.Split(",")
+                searchFields = tempString.Split(",")
 
                 ' Initialize variables
                 SearchPhrase = Me.Text
@@ -673,6 +674,7 @@ Public Class SearchControl
                                             WhereClause += " " + searchFields(i) + " LIKE '%" + SearchExpr + "%' "
                                         Else
                                             WhereClause += " " + searchFields(i) + " NOT LIKE '%" + SearchExpr + "%' "
+                                            imaNot = False
                                         End If
                                         If SearchExpr <> "" Then
                                             lastOperand = SearchExpr

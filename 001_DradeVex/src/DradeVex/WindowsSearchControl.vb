@@ -558,6 +558,7 @@ Namespace DradeVex
 											myLikeField = myLikeField & " " & Fields(m_FieldIndex) & " LIKE '%" & currentWord & "%' "
 										Else
 											myLikeField = myLikeField & " " & Fields(m_FieldIndex) & " NOT LIKE '%" & currentWord & "%' "
+											isPrefix = False
 										End If
 
 										If currentWord <> "" Then

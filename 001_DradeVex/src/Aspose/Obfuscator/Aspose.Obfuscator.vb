@@ -14,7 +14,7 @@ Public Class Watermark
             Return r
         End Get
         Set
-            value = P_token
+            P_token = value
         End Set
     End Property
 End Class
