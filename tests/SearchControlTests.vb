@@ -119,7 +119,14 @@ Public Class SearchControlTests
                                              c.TypeOfSearch = SearchControl.enuTypeOfSearch.AnyWord
                                              c.WhereToSearch = SearchControl.enuWhereToSearch.EndOfRecord
                                          End Sub))
+        ' A ; at the end leaves no AND or OR hanging.
+        Assert.Equal(" ( Title LIKE '%red%'  AND Title LIKE '%apple%'  )  OR  ( Body LIKE '%red%'  AND Body LIKE '%apple%'  ) ",
+                     Clause("red apple;", Sub(c) c.TypeOfSearch = SearchControl.enuTypeOfSearch.AllWords))
+        Assert.Equal(" ( Title LIKE '%red%' OR Title LIKE '%apple%' )  OR  ( Body LIKE '%red%' OR Body LIKE '%apple%' ) ",
+                     Clause("red apple;", Sub(c) c.TypeOfSearch = SearchControl.enuTypeOfSearch.AnyWord))
         Assert.Equal("", Clause("   "))
+        ' Without SearchFields the error reaches the caller instead of a missing clause.
+        Assert.Throws(Of NullReferenceException)(Function() Clause("red", Sub(c) c.SearchFields = Nothing))
     End Sub
 
     <Fact>
@@ -143,6 +150,8 @@ Public Class SearchControlTests
                      Clause("red apple", Sub(c) fullText(c, SearchControl.enuTypeOfSearch.ExactPhrase)))
         Assert.Equal(" CONTAINS (Title, '""*red*"" AND ""*apple*""' ) OR  CONTAINS (Body, '""*red*"" AND ""*apple*""' )",
                      Clause("red apple", Sub(c) fullText(c, SearchControl.enuTypeOfSearch.AllWords)))
+        Assert.Equal(" CONTAINS (Title, '""*red*"" AND ""*apple*""' ) OR  CONTAINS (Body, '""*red*"" AND ""*apple*""' )",
+                     Clause("red apple;", Sub(c) fullText(c, SearchControl.enuTypeOfSearch.AllWords)))
         Assert.Equal(" CONTAINS (Title, '""*red*"" OR ""*apple*""' ) OR  CONTAINS (Body, '""*red*"" OR ""*apple*""' )",
                      Clause("red apple", Sub(c) fullText(c, SearchControl.enuTypeOfSearch.AnyWord)))
         Assert.Equal(" (  CONTAINS(Title, 'red')  OR  CONTAINS(Title, 'app*')  AND  NOT CONTAINS(Title, 'worm')  )  OR  (  CONTAINS(Body, 'red')  OR  CONTAINS(Body, 'app*')  AND  NOT CONTAINS(Body, 'worm')  ) ",

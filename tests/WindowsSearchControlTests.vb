@@ -39,6 +39,11 @@ Public Class WindowsSearchControlTests
                                              c.TypeOfSearch = WindowsSearchControl.enuTypeOfSearch.AnyWord
                                              c.WhereToSearch = WindowsSearchControl.enuWhereToSearch.EndOfRecord
                                          End Sub))
+        ' A ; at the end leaves no AND or OR hanging.
+        Assert.Equal(" ( Title LIKE '%red%'  AND Title LIKE '%apple%'  )  OR  ( Body LIKE '%red%'  AND Body LIKE '%apple%'  ) ",
+                     Clause("red apple;", Sub(c) c.TypeOfSearch = WindowsSearchControl.enuTypeOfSearch.AllWords))
+        Assert.Equal(" ( Title LIKE '%red%' OR Title LIKE '%apple%' )  OR  ( Body LIKE '%red%' OR Body LIKE '%apple%' ) ",
+                     Clause("red apple;", Sub(c) c.TypeOfSearch = WindowsSearchControl.enuTypeOfSearch.AnyWord))
         Assert.Equal("Title LIKE 'red' OR Body LIKE 'red'",
                      Clause("red", Sub(c) c.WhereToSearch = WindowsSearchControl.enuWhereToSearch.ExactRecord))
     End Sub
@@ -72,6 +77,8 @@ Public Class WindowsSearchControlTests
                      Clause("red apple", Sub(c) fullText(c, WindowsSearchControl.enuTypeOfSearch.AllWords)))
         Assert.Equal(" CONTAINS (Title, '""*red*"" OR ""*apple*""' ) OR  CONTAINS (Body, '""*red*"" OR ""*apple*""' )",
                      Clause("red apple", Sub(c) fullText(c, WindowsSearchControl.enuTypeOfSearch.AnyWord)))
+        Assert.Equal(" CONTAINS (Title, '""*red*"" OR ""*apple*""' ) OR  CONTAINS (Body, '""*red*"" OR ""*apple*""' )",
+                     Clause("red apple;", Sub(c) fullText(c, WindowsSearchControl.enuTypeOfSearch.AnyWord)))
         Assert.Equal(" (  CONTAINS(Title, 'red')  OR  CONTAINS(Title, 'app*')  AND  NOT CONTAINS(Title, 'worm')  )  OR  (  CONTAINS(Body, 'red')  OR  CONTAINS(Body, 'app*')  AND  NOT CONTAINS(Body, 'worm')  ) ",
                      Clause("red OR app* -worm", Sub(c) fullText(c, WindowsSearchControl.enuTypeOfSearch.Expression)))
     End Sub

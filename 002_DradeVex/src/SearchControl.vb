@@ -422,7 +422,7 @@ Public Class SearchControl
 
                 If _typeOfSearch = enuTypeOfSearch.AllWords Then
                     ' Fetch keywords. Keywords stands for every word from searchPhrase
-                    SearchKeywords = SearchPhrase.Split(" ")
+                    SearchKeywords = SearchPhrase.Trim().Split(" ")
 
                     If _wayOfSearch = enuWayOfSearch.LikeKeyword Then
 
@@ -468,12 +468,12 @@ Public Class SearchControl
                 ElseIf _typeOfSearch = enuTypeOfSearch.AnyWord Then
 
                     ' Fetch keywords. Keywords stands for every word from searchPhrase
-                    SearchKeywords = SearchPhrase.Split(" ")
+                    SearchKeywords = SearchPhrase.Trim().Split(" ")
 
                     If _wayOfSearch = enuWayOfSearch.LikeKeyword Then
 
                         ' Fetch keywords. Keywords stands for every word from searchPhrase
-                        SearchKeywords = SearchPhrase.Split(" ")
+                        SearchKeywords = SearchPhrase.Trim().Split(" ")
 
                         For i = 0 To searchFields.Length - 1
                             WhereClause += " ( "
@@ -868,6 +868,7 @@ Public Class SearchControl
             End If
 
         Catch
+            Throw
         End Try
 
     End Function

@@ -314,7 +314,7 @@ Namespace DradeVex
 				'---------------------------------------------------
 
 				If m_TypeOfSearch = enuTypeOfSearch.AllWords Then
-					myFields = expression.Split(" ")
+					myFields = expression.Trim.Split(" ")
 
 					If m_WayOfSearch = enuWayOfSearch.LikeKeyword Then
 
@@ -370,10 +370,10 @@ Namespace DradeVex
 					'---------------------------------------------------
 
 				ElseIf m_TypeOfSearch = enuTypeOfSearch.AnyWord Then
-					myFields = expression.Split(" ")
+					myFields = expression.Trim.Split(" ")
 
 					If m_WayOfSearch = enuWayOfSearch.LikeKeyword Then
-						myFields = expression.Split(" ")
+						myFields = expression.Trim.Split(" ")
 						For m_FieldIndex = 0 To Fields.Length - 1
 							myLikeField = myLikeField & " ( "
 							For m_WordIndex = 0 To myFields.Length - 1
