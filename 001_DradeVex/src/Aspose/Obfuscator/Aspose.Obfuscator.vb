@@ -10,8 +10,7 @@ Public Class Watermark
     End Sub
     Public Overridable Property Token() As String
         Get
-            Dim r As String = P_token
-            Return r
+            Return P_token
         End Get
         Set
             P_token = value
