@@ -240,13 +240,13 @@ Namespace DradeVex
 				Dim Fields() As String
 				Dim expression As String = ""
 				Dim Phrase As String = ""
-				Dim likestr1 As String = ""
-				Dim likestr2 As String = ""
+				Dim wildcardBefore As String = ""
+				Dim wildcardAfter As String = ""
 
-				Dim myFields() As String
-				Dim myLikeField As String = ""
-				Dim myField() As Char
-				Dim FieldsParamsCount As Integer
+				Dim words() As String
+				Dim whereClause As String = ""
+				Dim chars() As Char
+				Dim openParentheses As Integer
 				Dim cont As Boolean
 				Dim isPrefix As Boolean
 				Dim currentWord As String
@@ -283,24 +283,24 @@ Namespace DradeVex
 				If m_WayOfSearch = enuWayOfSearch.LikeKeyword Then
 					'Setting prefix and postfix
 					If m_WhereToSearch = enuWhereToSearch.BeginningOfRecord Then
-						likestr2 = "%"
+						wildcardAfter = "%"
 					ElseIf m_WhereToSearch = enuWhereToSearch.EndOfRecord Then
-						likestr1 = "%"
+						wildcardBefore = "%"
 					ElseIf m_WhereToSearch = enuWhereToSearch.ExactRecord Then
 					ElseIf m_WhereToSearch = enuWhereToSearch.MiddleOfRecord Then
-						likestr1 = "%"
-						likestr2 = "%"
+						wildcardBefore = "%"
+						wildcardAfter = "%"
 					End If
 				ElseIf m_WayOfSearch = enuWayOfSearch.MSSQLFullTextSearch Then
 					'Setting prefix and postfix for full text search
 					If m_WhereToSearch = enuWhereToSearch.BeginningOfRecord Then
-						likestr2 = "*"
+						wildcardAfter = "*"
 					ElseIf m_WhereToSearch = enuWhereToSearch.EndOfRecord Then
-						likestr1 = "*"
+						wildcardBefore = "*"
 					ElseIf m_WhereToSearch = enuWhereToSearch.ExactRecord Then
 					ElseIf m_WhereToSearch = enuWhereToSearch.MiddleOfRecord Then
-						likestr1 = "*"
-						likestr2 = "*"
+						wildcardBefore = "*"
+						wildcardAfter = "*"
 					End If
 				End If
 
@@ -314,53 +314,53 @@ Namespace DradeVex
 				'---------------------------------------------------
 
 				If m_TypeOfSearch = enuTypeOfSearch.AllWords Then
-					myFields = expression.Trim.Split(" ")
+					words = expression.Trim.Split(" ")
 
 					If m_WayOfSearch = enuWayOfSearch.LikeKeyword Then
 
 						For m_FieldIndex = 0 To Fields.Length - 1
-							myLikeField = myLikeField & " ( "
+							whereClause = whereClause & " ( "
 
-							For m_WordIndex = 0 To myFields.Length - 1
-								If myFields(m_WordIndex).Trim <> "" Then
-									myLikeField = myLikeField & Fields(m_FieldIndex) & " LIKE '" & likestr1 & myFields(m_WordIndex) & likestr2 & "' "
-									If m_WordIndex < myFields.Length - 1 Then
-										myLikeField = myLikeField & " AND "
+							For m_WordIndex = 0 To words.Length - 1
+								If words(m_WordIndex).Trim <> "" Then
+									whereClause = whereClause & Fields(m_FieldIndex) & " LIKE '" & wildcardBefore & words(m_WordIndex) & wildcardAfter & "' "
+									If m_WordIndex < words.Length - 1 Then
+										whereClause = whereClause & " AND "
 									End If
 								End If
 							Next
 
-							myLikeField = myLikeField & " ) "
+							whereClause = whereClause & " ) "
 
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 						Next
 
 					ElseIf m_WayOfSearch = enuWayOfSearch.MSSQLFullTextSearch Then
 						For m_FieldIndex = 0 To Fields.Length - 1
 							'Start the like field, and enclose it in the Contains function
-							myLikeField = myLikeField & " CONTAINS (" & Fields(m_FieldIndex) & ", '"
+							whereClause = whereClause & " CONTAINS (" & Fields(m_FieldIndex) & ", '"
 							'Loop through each field
-							For m_WordIndex = 0 To myFields.Length - 1
+							For m_WordIndex = 0 To words.Length - 1
 								'If the part of the field we are using does not equal "", then
 								'create the like phrase
-								If myFields(m_WordIndex).Trim <> "" Then
+								If words(m_WordIndex).Trim <> "" Then
 									'This section is added so only one set of quotes surround the entire
 									'search
-									myLikeField = myLikeField & Chr(34) & likestr1 & myFields(m_WordIndex) & likestr2 & Chr(34)
+									whereClause = whereClause & Chr(34) & wildcardBefore & words(m_WordIndex) & wildcardAfter & Chr(34)
 									'If we are not on the last split portion, then add an And so the user
 									'does not have to enter it
-									If m_WordIndex < myFields.Length - 1 Then
-										myLikeField = myLikeField & " AND "
+									If m_WordIndex < words.Length - 1 Then
+										whereClause = whereClause & " AND "
 									Else
-										myLikeField = myLikeField & "' "
+										whereClause = whereClause & "' "
 									End If
 								End If
 							Next
-							myLikeField = myLikeField & ")"
+							whereClause = whereClause & ")"
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 						Next
 					End If
@@ -370,50 +370,50 @@ Namespace DradeVex
 					'---------------------------------------------------
 
 				ElseIf m_TypeOfSearch = enuTypeOfSearch.AnyWord Then
-					myFields = expression.Trim.Split(" ")
+					words = expression.Trim.Split(" ")
 
 					If m_WayOfSearch = enuWayOfSearch.LikeKeyword Then
-						myFields = expression.Trim.Split(" ")
+						words = expression.Trim.Split(" ")
 						For m_FieldIndex = 0 To Fields.Length - 1
-							myLikeField = myLikeField & " ( "
-							For m_WordIndex = 0 To myFields.Length - 1
-								If myFields(m_WordIndex).Trim <> "" Then
-									myLikeField = myLikeField & Fields(m_FieldIndex) & " LIKE '" & likestr1 & myFields(m_WordIndex) & likestr2 & "'"
-									If m_WordIndex < myFields.Length - 1 Then
-										myLikeField = myLikeField & " OR "
+							whereClause = whereClause & " ( "
+							For m_WordIndex = 0 To words.Length - 1
+								If words(m_WordIndex).Trim <> "" Then
+									whereClause = whereClause & Fields(m_FieldIndex) & " LIKE '" & wildcardBefore & words(m_WordIndex) & wildcardAfter & "'"
+									If m_WordIndex < words.Length - 1 Then
+										whereClause = whereClause & " OR "
 									End If
 								End If
 							Next
-							myLikeField = myLikeField & " ) "
+							whereClause = whereClause & " ) "
 
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 						Next
 					ElseIf m_WayOfSearch = enuWayOfSearch.MSSQLFullTextSearch Then
 						For m_FieldIndex = 0 To Fields.Length - 1
 							'Start the like field, and enclose it in the Contains function
-							myLikeField = myLikeField & " CONTAINS (" & Fields(m_FieldIndex) & ", '"
+							whereClause = whereClause & " CONTAINS (" & Fields(m_FieldIndex) & ", '"
 							'Loop through each field
-							For m_WordIndex = 0 To myFields.Length - 1
+							For m_WordIndex = 0 To words.Length - 1
 								'If the part of the field we are using does not equal "", then
 								'create the like phrase
-								If myFields(m_WordIndex).Trim <> "" Then
+								If words(m_WordIndex).Trim <> "" Then
 									'This section is added so only one set of quotes surround the entire
 									'search
-									myLikeField = myLikeField & Chr(34) & likestr1 & myFields(m_WordIndex) & likestr2 & Chr(34)
+									whereClause = whereClause & Chr(34) & wildcardBefore & words(m_WordIndex) & wildcardAfter & Chr(34)
 									'If we are not on the last split portion, then add an Or so the user
 									'does not have to enter it
-									If m_WordIndex < myFields.Length - 1 Then
-										myLikeField = myLikeField & " OR "
+									If m_WordIndex < words.Length - 1 Then
+										whereClause = whereClause & " OR "
 									Else
-										myLikeField = myLikeField & "' "
+										whereClause = whereClause & "' "
 									End If
 								End If
 							Next
-							myLikeField = myLikeField & ")"
+							whereClause = whereClause & ")"
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 						Next
 					End If
@@ -425,17 +425,17 @@ Namespace DradeVex
 					If m_WayOfSearch = enuWayOfSearch.LikeKeyword Then
 						Phrase = expression
 						For m_FieldIndex = 0 To Fields.Length - 1
-							myLikeField = myLikeField & Fields(m_FieldIndex) & " LIKE '" & likestr1 & Phrase & likestr2 & "'"
+							whereClause = whereClause & Fields(m_FieldIndex) & " LIKE '" & wildcardBefore & Phrase & wildcardAfter & "'"
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 						Next
 					ElseIf m_WayOfSearch = enuWayOfSearch.MSSQLFullTextSearch Then
 						Phrase = expression
 						For m_FieldIndex = 0 To Fields.Length - 1
-							myLikeField = myLikeField & " CONTAINS ( " & Fields(m_FieldIndex) & ", ' " & Chr(34) & likestr1 & Phrase & likestr2 & Chr(34) & " ') "
+							whereClause = whereClause & " CONTAINS ( " & Fields(m_FieldIndex) & ", ' " & Chr(34) & wildcardBefore & Phrase & wildcardAfter & Chr(34) & " ') "
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 						Next
 					End If
@@ -447,25 +447,25 @@ Namespace DradeVex
 					If m_WayOfSearch = enuWayOfSearch.LikeKeyword Then
 						'+, | and - special characters are used
 						expression = expression.Trim
-						myField = expression.ToCharArray
+						chars = expression.ToCharArray
 						previousWord = ""
 						currentWord = ""
-						FieldsParamsCount = 0
+						openParentheses = 0
 						cont = False
 						isPrefix = False
 
 						For m_FieldIndex = 0 To Fields.Length - 1
-							myLikeField = myLikeField & " ( "
-							For m_WordIndex = 0 To myField.Length - 1
-								If (myField(m_WordIndex).ToString <> " " And _
-									myField(m_WordIndex).ToString <> "(" And _
-									myField(m_WordIndex).ToString <> ")" And _
-									myField(m_WordIndex).ToString <> "*" And _
-									myField(m_WordIndex).ToString <> Chr(34)) Or _
+							whereClause = whereClause & " ( "
+							For m_WordIndex = 0 To chars.Length - 1
+								If (chars(m_WordIndex).ToString <> " " And _
+									chars(m_WordIndex).ToString <> "(" And _
+									chars(m_WordIndex).ToString <> ")" And _
+									chars(m_WordIndex).ToString <> "*" And _
+									chars(m_WordIndex).ToString <> Chr(34)) Or _
 									cont Then
 									'string of characters
-									If myField(m_WordIndex).ToString <> Chr(34) Then
-										currentWord = currentWord & myField(m_WordIndex).ToString
+									If chars(m_WordIndex).ToString <> Chr(34) Then
+										currentWord = currentWord & chars(m_WordIndex).ToString
 									Else
 										cont = False
 									End If
@@ -473,11 +473,11 @@ Namespace DradeVex
 									'separator of words
 									If Not (previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordNOT Or previousWord = "") Then
 										If currentWord.ToUpper = m_KeywordAND Then
-											myLikeField = myLikeField & " AND "
+											whereClause = whereClause & " AND "
 										ElseIf currentWord.ToUpper = m_KeywordOR Then
-											myLikeField = myLikeField & " OR "
+											whereClause = whereClause & " OR "
 										Else
-											myLikeField = myLikeField & " greška: " & currentWord.ToUpper & " "
+											whereClause = whereClause & " greška: " & currentWord.ToUpper & " "
 										End If
 									End If
 
@@ -494,41 +494,41 @@ Namespace DradeVex
 									If currentWord <> "" Then
 										If Not (previousWord = "" Or previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordNOT) Then
 											If m_DefaultOperator = enuDefaultOperator._AND Then
-												myLikeField = myLikeField & " AND "
+												whereClause = whereClause & " AND "
 											ElseIf m_DefaultOperator = enuDefaultOperator._OR Then
-												myLikeField = myLikeField & " OR "
+												whereClause = whereClause & " OR "
 											End If
 										End If
 
 										If Not isPrefix Then
-											myLikeField = myLikeField & " " & Fields(m_FieldIndex) & " LIKE '%" & currentWord & "%' "
+											whereClause = whereClause & " " & Fields(m_FieldIndex) & " LIKE '%" & currentWord & "%' "
 											previousWord = currentWord
 										Else
-											myLikeField = myLikeField & " " & Fields(m_FieldIndex) & " NOT LIKE '%" & currentWord & "%' "
+											whereClause = whereClause & " " & Fields(m_FieldIndex) & " NOT LIKE '%" & currentWord & "%' "
 											previousWord = currentWord
 											isPrefix = False
 										End If
 									End If
 									currentWord = ""
 
-									If myField(m_WordIndex).ToString = "(" Then
+									If chars(m_WordIndex).ToString = "(" Then
 										If Not (previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordNOT Or previousWord = "") Then
 											If m_DefaultOperator = enuDefaultOperator._AND Then
-												myLikeField = myLikeField & " AND "
+												whereClause = whereClause & " AND "
 												previousWord = m_KeywordAND
 											ElseIf m_DefaultOperator = enuDefaultOperator._OR Then
-												myLikeField = myLikeField & " OR "
+												whereClause = whereClause & " OR "
 												previousWord = m_KeywordOR
 											End If
 										End If
-										myLikeField = myLikeField & "("
-										FieldsParamsCount = FieldsParamsCount + 1
-									ElseIf myField(m_WordIndex).ToString = ")" Then
-										If FieldsParamsCount > 0 Then
-											myLikeField = myLikeField & ")"
-											FieldsParamsCount = FieldsParamsCount - 1
+										whereClause = whereClause & "("
+										openParentheses = openParentheses + 1
+									ElseIf chars(m_WordIndex).ToString = ")" Then
+										If openParentheses > 0 Then
+											whereClause = whereClause & ")"
+											openParentheses = openParentheses - 1
 										End If
-									ElseIf myField(m_WordIndex).ToString = Chr(34) Then
+									ElseIf chars(m_WordIndex).ToString = Chr(34) Then
 										If cont Then
 											cont = False
 										Else
@@ -538,26 +538,26 @@ Namespace DradeVex
 									End If
 								End If
 
-								If m_WordIndex = myField.Length - 1 Then
+								If m_WordIndex = chars.Length - 1 Then
 									If currentWord.ToUpper = m_KeywordAND Or currentWord.ToUpper = m_KeywordOR Or currentWord.ToUpper = m_KeywordNOT Or currentWord = "" Then
 										'there is no separtor created or completed word, so parentheses must be closed
-										Do While FieldsParamsCount > 0
-											myLikeField = myLikeField & ")"
-											FieldsParamsCount = FieldsParamsCount - 1
+										Do While openParentheses > 0
+											whereClause = whereClause & ")"
+											openParentheses = openParentheses - 1
 										Loop
 									Else
 										If Not (previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordNOT) And previousWord <> "" Then
 											If m_DefaultOperator = enuDefaultOperator._AND Then
-												myLikeField = myLikeField & " AND "
+												whereClause = whereClause & " AND "
 											ElseIf m_DefaultOperator = enuDefaultOperator._OR Then
-												myLikeField = myLikeField & " OR "
+												whereClause = whereClause & " OR "
 											End If
 										End If
 
 										If Not isPrefix Then
-											myLikeField = myLikeField & " " & Fields(m_FieldIndex) & " LIKE '%" & currentWord & "%' "
+											whereClause = whereClause & " " & Fields(m_FieldIndex) & " LIKE '%" & currentWord & "%' "
 										Else
-											myLikeField = myLikeField & " " & Fields(m_FieldIndex) & " NOT LIKE '%" & currentWord & "%' "
+											whereClause = whereClause & " " & Fields(m_FieldIndex) & " NOT LIKE '%" & currentWord & "%' "
 											isPrefix = False
 										End If
 
@@ -566,9 +566,9 @@ Namespace DradeVex
 										End If
 										currentWord = ""
 
-										Do While FieldsParamsCount > 0
-											myLikeField = myLikeField & ")"
-											FieldsParamsCount = FieldsParamsCount - 1
+										Do While openParentheses > 0
+											whereClause = whereClause & ")"
+											openParentheses = openParentheses - 1
 										Loop
 									End If
 								End If
@@ -576,11 +576,11 @@ Namespace DradeVex
 							currentWord = ""
 							previousWord = ""
 
-							myLikeField = myLikeField & " ) "
+							whereClause = whereClause & " ) "
 
 							'If not last field, add OR
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 
 						Next
@@ -591,24 +591,24 @@ Namespace DradeVex
 						'---------------------------------------------------
 					ElseIf m_WayOfSearch = enuWayOfSearch.MSSQLFullTextSearch Then
 						expression = expression.Trim
-						myField = expression.ToCharArray
+						chars = expression.ToCharArray
 						previousWord = ""
 						currentWord = ""
-						FieldsParamsCount = 0
+						openParentheses = 0
 						cont = False
 						isPrefix = False
 
 						For m_FieldIndex = 0 To Fields.Length - 1
-							myLikeField = myLikeField & " ( "
-							For m_WordIndex = 0 To myField.Length - 1
-								If (myField(m_WordIndex).ToString <> " " And _
-									myField(m_WordIndex).ToString <> "(" And _
-									myField(m_WordIndex).ToString <> ")" And _
-									myField(m_WordIndex).ToString <> Chr(34)) Or _
+							whereClause = whereClause & " ( "
+							For m_WordIndex = 0 To chars.Length - 1
+								If (chars(m_WordIndex).ToString <> " " And _
+									chars(m_WordIndex).ToString <> "(" And _
+									chars(m_WordIndex).ToString <> ")" And _
+									chars(m_WordIndex).ToString <> Chr(34)) Or _
 									cont Then
 									'string of characters
-									If myField(m_WordIndex).ToString <> Chr(34) Then
-										currentWord = currentWord & myField(m_WordIndex).ToString
+									If chars(m_WordIndex).ToString <> Chr(34) Then
+										currentWord = currentWord & chars(m_WordIndex).ToString
 									Else
 										cont = False
 									End If
@@ -616,11 +616,11 @@ Namespace DradeVex
 									'separator of words
 									If Not (previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordNOT Or previousWord = "") Then
 										If currentWord.ToUpper = m_KeywordAND Then
-											myLikeField = myLikeField & " AND "
+											whereClause = whereClause & " AND "
 										ElseIf currentWord.ToUpper = m_KeywordOR Then
-											myLikeField = myLikeField & " OR "
+											whereClause = whereClause & " OR "
 										Else
-											myLikeField = myLikeField & " " & currentWord.ToUpper & " "
+											whereClause = whereClause & " " & currentWord.ToUpper & " "
 										End If
 									End If
 
@@ -637,41 +637,41 @@ Namespace DradeVex
 									If currentWord <> "" And currentWord.Trim("*") <> "" And currentWord.Trim("?") <> "" Then
 										If Not (previousWord = "" Or previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordNOT) Then
 											If m_DefaultOperator = enuDefaultOperator._AND Then
-												myLikeField = myLikeField & " AND "
+												whereClause = whereClause & " AND "
 											ElseIf m_DefaultOperator = enuDefaultOperator._OR Then
-												myLikeField = myLikeField & " OR "
+												whereClause = whereClause & " OR "
 											End If
 										End If
 
 										If Not isPrefix Then
-											myLikeField = myLikeField & " CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
+											whereClause = whereClause & " CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
 											previousWord = currentWord
 										Else
-											myLikeField = myLikeField & " NOT CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
+											whereClause = whereClause & " NOT CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
 											previousWord = currentWord
 											isPrefix = False
 										End If
 									End If
 									currentWord = ""
 
-									If myField(m_WordIndex).ToString = "(" Then
+									If chars(m_WordIndex).ToString = "(" Then
 										If Not (previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordNOT Or previousWord = "") Then
 											If m_DefaultOperator = enuDefaultOperator._AND Then
-												myLikeField = myLikeField & " AND "
+												whereClause = whereClause & " AND "
 												previousWord = m_KeywordAND
 											ElseIf m_DefaultOperator = enuDefaultOperator._OR Then
-												myLikeField = myLikeField & " OR "
+												whereClause = whereClause & " OR "
 												previousWord = m_KeywordOR
 											End If
 										End If
-										myLikeField = myLikeField & "("
-										FieldsParamsCount = FieldsParamsCount + 1
-									ElseIf myField(m_WordIndex).ToString = ")" Then
-										If FieldsParamsCount > 0 Then
-											myLikeField = myLikeField & ")"
-											FieldsParamsCount = FieldsParamsCount - 1
+										whereClause = whereClause & "("
+										openParentheses = openParentheses + 1
+									ElseIf chars(m_WordIndex).ToString = ")" Then
+										If openParentheses > 0 Then
+											whereClause = whereClause & ")"
+											openParentheses = openParentheses - 1
 										End If
-									ElseIf myField(m_WordIndex).ToString = Chr(34) Then
+									ElseIf chars(m_WordIndex).ToString = Chr(34) Then
 										If cont Then
 											cont = False
 										Else
@@ -681,26 +681,26 @@ Namespace DradeVex
 									End If
 								End If
 
-								If m_WordIndex = myField.Length - 1 Then
+								If m_WordIndex = chars.Length - 1 Then
 									If currentWord.ToUpper = m_KeywordAND Or currentWord.ToUpper = m_KeywordOR Or currentWord.ToUpper = m_KeywordNOT Or currentWord = "" Or currentWord.Trim("*") = "" Or currentWord.Trim("?") = "" Then
 										'there is no separtor created or completed word, so parentheses must be closed
-										Do While FieldsParamsCount > 0
-											myLikeField = myLikeField & ")"
-											FieldsParamsCount = FieldsParamsCount - 1
+										Do While openParentheses > 0
+											whereClause = whereClause & ")"
+											openParentheses = openParentheses - 1
 										Loop
 									Else
 										If Not (previousWord.ToUpper = m_KeywordAND Or previousWord.ToUpper = m_KeywordOR Or previousWord.ToUpper = m_KeywordNOT Or previousWord = "") Then
 											If m_DefaultOperator = enuDefaultOperator._AND Then
-												myLikeField = myLikeField & " AND "
+												whereClause = whereClause & " AND "
 											ElseIf m_DefaultOperator = enuDefaultOperator._OR Then
-												myLikeField = myLikeField & " OR "
+												whereClause = whereClause & " OR "
 											End If
 										End If
 
 										If Not isPrefix Then
-											myLikeField = myLikeField & " CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
+											whereClause = whereClause & " CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
 										Else
-											myLikeField = myLikeField & " NOT CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
+											whereClause = whereClause & " NOT CONTAINS(" & Fields(m_FieldIndex) & ", '" & currentWord & "') "
 											isPrefix = False
 										End If
 
@@ -709,26 +709,26 @@ Namespace DradeVex
 										End If
 										currentWord = ""
 
-										Do While FieldsParamsCount > 0
-											myLikeField = myLikeField & ")"
-											FieldsParamsCount = FieldsParamsCount - 1
+										Do While openParentheses > 0
+											whereClause = whereClause & ")"
+											openParentheses = openParentheses - 1
 										Loop
 									End If
 								End If
 							Next
 							currentWord = ""
 							previousWord = ""
-							myLikeField = myLikeField & " ) "
+							whereClause = whereClause & " ) "
 
 							If m_FieldIndex < Fields.Length - 1 Then
-								myLikeField = myLikeField & " OR "
+								whereClause = whereClause & " OR "
 							End If
 						Next
 					End If
 				End If
 
 
-				getWhereClause = myLikeField
+				getWhereClause = whereClause
 
 			Catch
 			End Try
