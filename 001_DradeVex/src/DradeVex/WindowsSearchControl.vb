@@ -348,7 +348,7 @@ Namespace DradeVex
 								If words(m_WordIndex).Trim <> "" Then
 									'This section is added so only one set of quotes surround the entire
 									'search
-									whereClause = whereClause & Chr(34) & wildcardBefore & words(m_WordIndex) & wildcardAfter & Chr(34)
+									whereClause = whereClause & ControlChars.Quote & wildcardBefore & words(m_WordIndex) & wildcardAfter & ControlChars.Quote
 									'If we are not on the last split portion, then add an And so the user
 									'does not have to enter it
 									If m_WordIndex < words.Length - 1 Then
@@ -401,7 +401,7 @@ Namespace DradeVex
 								If words(m_WordIndex).Trim <> "" Then
 									'This section is added so only one set of quotes surround the entire
 									'search
-									whereClause = whereClause & Chr(34) & wildcardBefore & words(m_WordIndex) & wildcardAfter & Chr(34)
+									whereClause = whereClause & ControlChars.Quote & wildcardBefore & words(m_WordIndex) & wildcardAfter & ControlChars.Quote
 									'If we are not on the last split portion, then add an Or so the user
 									'does not have to enter it
 									If m_WordIndex < words.Length - 1 Then
@@ -433,7 +433,7 @@ Namespace DradeVex
 					ElseIf m_WayOfSearch = enuWayOfSearch.MSSQLFullTextSearch Then
 						Phrase = expression
 						For m_FieldIndex = 0 To Fields.Length - 1
-							whereClause = whereClause & " CONTAINS ( " & Fields(m_FieldIndex) & ", ' " & Chr(34) & wildcardBefore & Phrase & wildcardAfter & Chr(34) & " ') "
+							whereClause = whereClause & " CONTAINS ( " & Fields(m_FieldIndex) & ", ' " & ControlChars.Quote & wildcardBefore & Phrase & wildcardAfter & ControlChars.Quote & " ') "
 							If m_FieldIndex < Fields.Length - 1 Then
 								whereClause = whereClause & " OR "
 							End If
@@ -461,10 +461,10 @@ Namespace DradeVex
 									chars(m_WordIndex).ToString <> "(" And _
 									chars(m_WordIndex).ToString <> ")" And _
 									chars(m_WordIndex).ToString <> "*" And _
-									chars(m_WordIndex).ToString <> Chr(34)) Or _
+									chars(m_WordIndex).ToString <> ControlChars.Quote) Or _
 									cont Then
 									'string of characters
-									If chars(m_WordIndex).ToString <> Chr(34) Then
+									If chars(m_WordIndex).ToString <> ControlChars.Quote Then
 										currentWord = currentWord & chars(m_WordIndex).ToString
 									Else
 										cont = False
@@ -528,7 +528,7 @@ Namespace DradeVex
 											whereClause = whereClause & ")"
 											openParentheses = openParentheses - 1
 										End If
-									ElseIf chars(m_WordIndex).ToString = Chr(34) Then
+									ElseIf chars(m_WordIndex).ToString = ControlChars.Quote Then
 										If cont Then
 											cont = False
 										Else
@@ -604,10 +604,10 @@ Namespace DradeVex
 								If (chars(m_WordIndex).ToString <> " " And _
 									chars(m_WordIndex).ToString <> "(" And _
 									chars(m_WordIndex).ToString <> ")" And _
-									chars(m_WordIndex).ToString <> Chr(34)) Or _
+									chars(m_WordIndex).ToString <> ControlChars.Quote) Or _
 									cont Then
 									'string of characters
-									If chars(m_WordIndex).ToString <> Chr(34) Then
+									If chars(m_WordIndex).ToString <> ControlChars.Quote Then
 										currentWord = currentWord & chars(m_WordIndex).ToString
 									Else
 										cont = False
@@ -671,7 +671,7 @@ Namespace DradeVex
 											whereClause = whereClause & ")"
 											openParentheses = openParentheses - 1
 										End If
-									ElseIf chars(m_WordIndex).ToString = Chr(34) Then
+									ElseIf chars(m_WordIndex).ToString = ControlChars.Quote Then
 										If cont Then
 											cont = False
 										Else
