@@ -350,7 +350,6 @@ Public Class SearchControl
             If myDomain.IndexOf("localhost") > -1 OrElse Me.Encrypt(myDomain, pass) = _licenceCode OrElse Me.Encrypt(myServer, pass) = _licenceCode Then
 
                 ' Variables used in searching
-                Dim searchField() As String
                 Dim searchFields() As String
                 Dim SearchText As String
                 Dim SearchKeywords() As String
